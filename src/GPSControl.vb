@@ -220,7 +220,7 @@ Public Class GPSControl
         End Get
     End Property
     ''' <summary>
-    ''' This value is never provided by my GPS.
+    ''' Magnetic variation from the last GPRMC message, empty when the GPS leaves it out.
     ''' </summary>
     ''' <value>Historically represented magnetic variation up to
     ''' 5 digits of precision.</value>
@@ -234,7 +234,7 @@ Public Class GPSControl
         End Get
     End Property
     ''' <summary>
-    ''' This value is never provided by my GPS.
+    ''' Direction of the magnetic variation from the last GPRMC message.
     ''' </summary>
     ''' <value>Direction is 'E' or 'W'.</value>
     ''' <returns>string</returns>
@@ -356,7 +356,8 @@ Public Class GPSControl
                 ' position getters.
                 SyncLock Me
                     ' RMC fields are 1 time hhmmss, 2 status, 3 latitude, 4 N/S, 5 longitude, 6
-                    ' E/W, 7 speed in knots, 8 course, 9 date ddmmyy. A short record throws here,
+                    ' E/W, 7 speed in knots, 8 course, 9 date ddmmyy, 10 magnetic variation, 11 E/W
+                    ' with the checksum after it. A short record throws here,
                     ' the outer Catch clears the buffer, and fields already assigned keep their
                     ' new values.
                     m_UTCTime = parsed(1)
@@ -368,6 +369,8 @@ Public Class GPSControl
                     m_SpeedOverGround = parsed(7)
                     m_CourseOverGround = parsed(8)
                     m_UTCDate = parsed(9)
+                    m_MagneticVariation = parsed(10)
+                    m_MagneticVariationDirection = parsed(11).Split("*"c, ControlChars.Cr)(0)
                     '
                     'Get the UTC date and time 
                     '
@@ -395,6 +398,10 @@ Public Class GPSControl
                     'Get the latitude and longitude in decimal degrees
                     '
                     m_DecimalLat = CDbl(Latitude.Substring(0, 2)) + CDbl(Latitude.Substring(2)) / 60.0
+                    ' Southern latitudes are stored as negative values.
+                    If LatitudeHemisphere = "S" Then
+                        m_DecimalLat = -1 * m_DecimalLat
+                    End If
                     ' The number of longitude degree digits varies, so degrees are everything up
                     ' to two digits before the point. "01131.000" gives 11 + 31.000/60 = 11.5167.
                     ' With no point IndexOf is -1, the Substring throws, and the buffer is
@@ -471,7 +478,8 @@ Public Class GPSControl
     ''' <value>latitude in format dd.yyyyyy to >.000001 degree precision</value>
     ''' <returns>double</returns>
     ''' <remarks>DD.MMMMM to DD.YYYYYY conversion is done automatically.#
-    ''' I note that most people think and locate in this format.</remarks>
+    ''' I note that most people think and locate in this format.
+    ''' Southern latitudes are negative.</remarks>
     Public ReadOnly Property DecimalLatitude() As Double
         Get
             SyncLock Me

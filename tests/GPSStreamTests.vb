@@ -30,6 +30,8 @@ Public Class GPSStreamTests
         Assert.Equal("022.4", gps.SpeedOverGround)
         Assert.Equal("084.4", gps.CourseOverGround)
         Assert.Equal("150611", gps.UTCDate)
+        Assert.Equal("003.1", gps.MagneticVariation)
+        Assert.Equal("W", gps.MagneticVariationDirection)
         Assert.Equal(48.1173, gps.DecimalLatitude, 4)
         Assert.Equal(11.516667, gps.DecimalLongitude, 6)
         Assert.Equal("08", gps.NumberOfSatellites)
@@ -37,6 +39,15 @@ Public Class GPSStreamTests
         Dim local As Date = New Date(2011, 6, 15, 12, 35, 19, DateTimeKind.Utc).ToLocalTime
         Assert.Equal(local.ToLongTimeString, gps.LocalTime)
         Assert.Equal(local.ToShortDateString, gps.LocalDate)
+    End Sub
+
+    <Fact>
+    Public Sub SouthernAndWesternPositionsAreNegative()
+        Dim gps As New GPSControl.GPSControl
+        gps.GPSStream("$GPRMC,081836,A,3351.600,S,15112.000,W,000.0,360.0,130998,011.3,E*75" & vbCrLf & Gga)
+        Assert.Equal(-33.86, gps.DecimalLatitude, 6)
+        Assert.Equal(-151.2, gps.DecimalLongitude, 6)
+        Assert.Equal("E", gps.MagneticVariationDirection)
     End Sub
 
     <Fact>
