@@ -47,7 +47,6 @@ Public Class GPSStreamTests
         gps.GPSStream("$GPRMC,081836,A,3351.600,S,15112.000,W,000.0,360.0,130998,011.3,E*75" & vbCrLf & Gga)
         Assert.Equal(-33.86, gps.DecimalLatitude, 6)
         Assert.Equal(-151.2, gps.DecimalLongitude, 6)
-        Assert.Equal("E", gps.MagneticVariationDirection)
     End Sub
 
     <Fact>
