@@ -40,7 +40,7 @@ Public Class GPSForm
 
     Private Sub EnableGps()
         Gps.BitRate = CInt(Rates.SelectedItem)
-        ' The control cannot scan again while it holds a port, so Enable waits for Disable.
+        ' Enable stays off while the control holds a port, until Disable.
         EnableButton.Enabled = Not Gps.GPSEnable(True)
         Output.Text = Gps.GPSPortData
     End Sub

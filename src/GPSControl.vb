@@ -40,6 +40,12 @@ Public Class GPSControl
             Dim portnames() As String
             portnames = IO.Ports.SerialPort.GetPortNames
             If Enable Then
+                ' A port left open by an earlier call is closed first, because SerialPort will not
+                ' change PortName while it is open.
+                Timer1.Enabled = False
+                If .IsOpen Then
+                    .Close()
+                End If
                 Dim i As Integer
                 For i = 0 To portnames.Length - 1
                     .PortName = portnames(i)

@@ -35,6 +35,10 @@ Public Class GPSEnableTests
             Assert.Equal(-123.185333, gps.DecimalLongitude, 6)
             Assert.Equal("05", gps.NumberOfSatellites)
 
+            ' Enabling again, with the port still open, scans anew and finds the same receiver.
+            Assert.True(gps.GPSEnable(True))
+            Assert.Equal("GPS Using " & port, gps.GPSPortData)
+
             Assert.True(gps.GPSEnable(False))
             Assert.Equal("GPS Not Enabled ", gps.GPSPortData)
             decoded = 0
