@@ -380,43 +380,53 @@ Public Class GPSControl
                     '
                     'Get the UTC date and time 
                     '
-                    TimeComponent = m_UTCTime.Substring(0, 2) & ":" & m_UTCTime.Substring(2, 2) _
-                    & ":" & m_UTCTime.Substring(4, 2)
-                    ' Date "150611" becomes "06/15/2011" when the separator is "/". The century is
-                    ' always taken as 20.
-                    DateComponent = m_UTCDate.Substring(2, 2) & m_DateSeparator & m_UTCDate.Substring(0, 2) _
-                    & m_DateSeparator & "20" & m_UTCDate.Substring(4, 2)
-                    '
-                    'Compute local time
-                    '
+                    ' An empty or invalid time or date, as a receiver without a fix may send, leaves
+                    ' the local time and date empty.
                     Try
+                        TimeComponent = m_UTCTime.Substring(0, 2) & ":" & m_UTCTime.Substring(2, 2) _
+                        & ":" & m_UTCTime.Substring(4, 2)
+                        ' Date "150611" becomes "06/15/2011" when the separator is "/". The century is
+                        ' always taken as 20.
+                        DateComponent = m_UTCDate.Substring(2, 2) & m_DateSeparator & m_UTCDate.Substring(0, 2) _
+                        & m_DateSeparator & "20" & m_UTCDate.Substring(4, 2)
+                        '
+                        'Compute local time
+                        '
                         ' Time "123519.00" becomes "12:35:19". The same separator is used to build
                         ' the text and to give the format, so the two agree.
                         AllDateTime = Date.ParseExact(DateComponent & " " & TimeComponent, _
                         "MM" & m_DateSeparator & "dd" & m_DateSeparator & "yyyy HH:mm:ss", _
                         System.Globalization.CultureInfo.InvariantCulture)
+                        m_LocalTime = TimeZone.CurrentTimeZone.ToLocalTime(AllDateTime).ToLongTimeString
+                        m_LocalDate = TimeZone.CurrentTimeZone.ToLocalTime(AllDateTime).ToShortDateString
                     Catch ex As Exception
-
+                        m_LocalTime = ""
+                        m_LocalDate = ""
                     End Try
-                    m_LocalTime = TimeZone.CurrentTimeZone.ToLocalTime(AllDateTime).ToLongTimeString
-                    m_LocalDate = TimeZone.CurrentTimeZone.ToLocalTime(AllDateTime).ToShortDateString
                     '
                     'Get the latitude and longitude in decimal degrees
                     '
-                    m_DecimalLat = CDbl(Latitude.Substring(0, 2)) + CDbl(Latitude.Substring(2)) / 60.0
-                    ' Southern latitudes are stored as negative values.
-                    If LatitudeHemisphere = "S" Then
-                        m_DecimalLat = -1 * m_DecimalLat
-                    End If
-                    ' The number of longitude degree digits varies, so degrees are everything up
-                    ' to two digits before the point. "01131.000" gives 11 + 31.000/60 = 11.5167.
-                    ' With no point IndexOf is -1, the Substring throws, and the buffer is
-                    ' dropped.
-                    DecimalPosition = Longitude.IndexOf(".")
-                    m_DecimalLon = CDbl(Longitude.Substring(0, DecimalPosition - 2)) + CDbl(Longitude.Substring(DecimalPosition - 2)) / 60.0
-                    ' Western longitudes are stored as negative values.
-                    If LongitudeHemisphere = "W" Then
-                        m_DecimalLon = -1 * m_DecimalLon
+                    ' A receiver without a fix leaves both fields empty, and the decimal position
+                    ' keeps its last value. NMEA writes a period whatever the culture, so the minutes
+                    ' are read in the invariant culture.
+                    If Latitude <> "" And Longitude <> "" Then
+                        m_DecimalLat = CDbl(Latitude.Substring(0, 2)) + Double.Parse(Latitude.Substring(2), _
+                        System.Globalization.CultureInfo.InvariantCulture) / 60.0
+                        ' Southern latitudes are stored as negative values.
+                        If LatitudeHemisphere = "S" Then
+                            m_DecimalLat = -1 * m_DecimalLat
+                        End If
+                        ' The number of longitude degree digits varies, so degrees are everything up
+                        ' to two digits before the point. "01131.000" gives 11 + 31.000/60 = 11.5167.
+                        ' With no point IndexOf is -1, the Substring throws, and the buffer is
+                        ' dropped.
+                        DecimalPosition = Longitude.IndexOf(".")
+                        m_DecimalLon = CDbl(Longitude.Substring(0, DecimalPosition - 2)) + Double.Parse(Longitude.Substring(DecimalPosition - 2), _
+                        System.Globalization.CultureInfo.InvariantCulture) / 60.0
+                        ' Western longitudes are stored as negative values.
+                        If LongitudeHemisphere = "W" Then
+                            m_DecimalLon = -1 * m_DecimalLon
+                        End If
                     End If
                     '
                     'Ggasplit() contains the fairly esoteric, but very

@@ -43,10 +43,17 @@ Public Class GPSStreamTests
 
     <Fact>
     Public Sub SouthernAndWesternPositionsAreNegative()
-        Dim gps As New GPSControl.GPSControl
-        gps.GPSStream("$GPRMC,081836,A,3351.600,S,15112.000,W,000.0,360.0,130998,011.3,E*75" & vbCrLf & Gga)
-        Assert.Equal(-33.86, gps.DecimalLatitude, 6)
-        Assert.Equal(-151.2, gps.DecimalLongitude, 6)
+        ' NMEA always writes a period, also where the culture's decimal separator is a comma.
+        Dim culture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            Dim gps As New GPSControl.GPSControl
+            gps.GPSStream("$GPRMC,081836,A,3351.600,S,15112.000,W,000.0,360.0,130998,011.3,E*75" & vbCrLf & Gga)
+            Assert.Equal(-33.86, gps.DecimalLatitude, 6)
+            Assert.Equal(-151.2, gps.DecimalLongitude, 6)
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
+        End Try
     End Sub
 
     <Fact>
@@ -58,10 +65,17 @@ Public Class GPSStreamTests
         gps.GPSStream(Rmc.Replace(",A,", ",V,") & Gga)
         Assert.Equal({False}, decoded)
 
+        ' A receiver without a fix leaves the position empty, and is still found.
+        gps.GPSFound = False
+        gps.GPSStream("$GPRMC,,V,,,,,,,,,,N*53" & vbCrLf & "$GPGGA,,,,,,0,00,99.99,,,,,,*48" & vbCrLf)
+        Assert.Equal({False, False}, decoded)
+        Assert.True(gps.GPSFound)
+        Assert.Equal("", gps.Latitude)
+
         gps.GPSStream("$GPRMC,junk" & vbCrLf & "$GPGGA,1" & vbCrLf)
-        Assert.Equal({False}, decoded)
+        Assert.Equal({False, False}, decoded)
         gps.GPSStream(Rmc & Gga)
-        Assert.Equal({False, True}, decoded)
+        Assert.Equal({False, False, True}, decoded)
         Assert.Equal("A", gps.status)
         Assert.Equal("08", gps.NumberOfSatellites)
     End Sub
