@@ -520,9 +520,8 @@ Public Class GPSControl
     End Property
     Public Sub New()
         Me.InitializeComponent()
-        Dim us As System.Globalization.CultureInfo = System.Globalization.CultureInfo.CurrentCulture
         ' Read once at construction. Later culture changes do not affect date building or parsing.
-        m_DateSeparator = us.DateTimeFormat.DateSeparator
+        m_DateSeparator = System.Globalization.CultureInfo.CurrentCulture.DateTimeFormat.DateSeparator
         GPSPortData = "GPS Not Enabled"
         With GPSSerialPort
             ' These settings apply to whichever port GPSEnable opens later. PortName is set there.
