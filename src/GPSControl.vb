@@ -308,8 +308,8 @@ Public Class GPSControl
         ' Static keeps partial sentences between timer ticks, one buffer per control instance.
         Static stream As String = ""
         Dim delim() As Char = ",".ToCharArray
-        Dim bufferstart As Integer
-        Dim bufferend As Integer
+        Dim rmcstart As Integer
+        Dim rmcend As Integer
         Dim ggastart As Integer
         Dim ggaend As Integer
 
@@ -340,10 +340,10 @@ Public Class GPSControl
             'accumulated buffer and try again when we get another
             'GPS record.
             '
-            bufferstart = InStr(stream, "GPRMC")
+            rmcstart = InStr(stream, "GPRMC")
             ggastart = InStr(stream, "GPGGA")
-            If bufferstart > 0 Then
-                bufferend = InStr(bufferstart, stream, vbCrLf)
+            If rmcstart > 0 Then
+                rmcend = InStr(rmcstart, stream, vbCrLf)
             End If
             If ggastart > 0 Then
                 ggaend = InStr(ggastart, stream, vbCrLf)
@@ -351,11 +351,11 @@ Public Class GPSControl
 
             ' Both sentences need their terminating CrLf before anything is decoded. A finished
             ' RMC is kept until a finished GGA arrives as well.
-            If bufferend > 0 And ggaend > 0 Then
+            If rmcend > 0 And ggaend > 0 Then
                 ' Raised with the whole buffer before parsing, so it fires even when parsing then
                 ' fails.
                 RaiseEvent NMEA0183Data(stream)
-                GPSStr = stream.Substring(bufferstart)
+                GPSStr = stream.Substring(rmcstart)
                 parsed = GPSStr.Split(delim)
 
                 ' The lock pairs with the SyncLock in the NumberOfSatellites, Altitude and decimal
